@@ -81,7 +81,7 @@ Public Class Form1
     Declare Function GetLastError Lib "kernel32.dll" () As Integer
     Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFO) As Integer
     Declare Function OpenProcess Lib "kernel32.dll" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal dwProcessId As Integer) As Integer
-    Declare Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerW" (ByVal lpMachineName As String, ByVal lpDatabaseName As String, ByVal dwDesiredAccess As Integer) As Integer
+    Declare Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerW" (ByVal lpMachineName As IntPtr, ByVal lpDatabaseName As IntPtr, ByVal dwDesiredAccess As Integer) As Integer
     Declare Function OpenService Lib "advapi32.dll" Alias "OpenServiceA" (ByVal hSCManager As Integer, ByVal lpServiceName As String, ByVal dwDesiredAccess As Integer) As Integer
     Declare Function Process32First Lib "kernel32.dll" (ByVal hSnapshot As Integer, ByRef lppe As PROCESSENTRY32) As Integer
     Declare Function Process32Next Lib "kernel32.dll" (ByVal hSnapshot As Integer, ByRef lppe As PROCESSENTRY32) As Integer
@@ -114,10 +114,10 @@ Public Class Form1
 
         ' Determine path of executable
         SysPath = My.Application.Info.DirectoryPath
-        ' Drops the last folder from the executable's path. DCount counts the "\"-separated
-        ' fields, and Field keeps all but the last one. For "C:\QMSYS\bin", DCount gives 3 and
-        ' Field(..., 1, 2) gives "C:\QMSYS".
-        Sysdir = Field(SysPath, "\", 1, DCount(SysPath, "\") - 1)
+        ' Drops the last folder from the executable's path. DCount counts the fields separated by
+        ' the platform's directory separator, and Field keeps all but the last one. For
+        ' "C:\QMSYS\bin", DCount gives 3 and Field(..., 1, 2) gives "C:\QMSYS".
+        Sysdir = Field(SysPath, IO.Path.DirectorySeparatorChar, 1, DCount(SysPath, IO.Path.DirectorySeparatorChar) - 1)
 
         UpdateDisplay()
 
