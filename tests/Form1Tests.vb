@@ -57,6 +57,10 @@ Public Class Form1Tests
         Return f.Controls(Name)
     End Function
 
+    Shared Sub Click(f As Form1, Name As String)
+        DirectCast(Ctl(f, Name), Button).PerformClick()
+    End Sub
+
     Shared Function Member(f As Form1, Name As String) As Object
         Return GetType(Form1).GetProperty(Name, Members).GetValue(f)
     End Function
@@ -106,7 +110,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub StartStartsTheServiceAndThePollShowsItRunning()
         Dim f = ShownForm()
-        DirectCast(Ctl(f, "cmdStart"), Button).PerformClick()
+        Click(f, "cmdStart")
         AssertState(f, "QMSvc is starting", False, False)
         Tick(f)
         AssertState(f, "QMSvc is running", False, True)
@@ -117,7 +121,7 @@ Public Class Form1Tests
         Install("QMSvc", 4)
         Dim f = ShownForm()
         AssertState(f, "QMSvc is running", False, True)
-        DirectCast(Ctl(f, "cmdStop"), Button).PerformClick()
+        Click(f, "cmdStop")
         AssertState(f, "QMSvc is stopping", False, False)
         Tick(f)
         AssertState(f, "QMSvc is stopped", True, False)
@@ -144,14 +148,14 @@ Public Class Form1Tests
         AnswerDialogs()
 
         Dialog.SelectedPath = Other
-        DirectCast(Ctl(f, "cmdBrowse"), Button).PerformClick()
+        Click(f, "cmdBrowse")
         Assert.Equal(Other, Ctl(f, "txtSysDir").Text)
         Assert.StartsWith("Ports:  Telnet = 7000,", Ctl(f, "lblPorts").Text)
         Assert.Equal("Tenant id: 4", Ctl(f, "lblQMId").Text)
         AssertState(f, "QMSvc is running", False, True)
 
         Dialog.SelectedPath = ScmDir
-        DirectCast(Ctl(f, "cmdBrowse"), Button).PerformClick()
+        Click(f, "cmdBrowse")
         Assert.Equal("Not a QMSYS directory", Dialogs.Last())
         Assert.Equal(Other, Ctl(f, "txtSysDir").Text)
         Assert.Equal("Tenant id: 4", Ctl(f, "lblQMId").Text)
@@ -160,7 +164,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub CloseClosesTheWindow()
         Dim f = ShownForm()
-        DirectCast(Ctl(f, "cmdClose"), Button).PerformClick()
+        Click(f, "cmdClose")
         Assert.True(f.IsDisposed)
     End Sub
 
@@ -241,11 +245,11 @@ Public Class Form1Tests
     Public Sub RefusedStartOrStopChangesNothing()
         Dim f = ShownForm()
         Install("QMSvc", 4)
-        DirectCast(Ctl(f, "cmdStart"), Button).PerformClick()
+        Click(f, "cmdStart")
         AssertState(f, "QMSvc is stopped", True, False)
         Tick(f)
         Install("QMSvc", 1)
-        DirectCast(Ctl(f, "cmdStop"), Button).PerformClick()
+        Click(f, "cmdStop")
         AssertState(f, "QMSvc is running", False, True)
     End Sub
 
