@@ -119,6 +119,14 @@ Public Class Form1
         ' "C:\QMSYS\bin", DCount gives 3 and Field(..., 1, 2) gives "C:\QMSYS".
         Sysdir = Field(SysPath, IO.Path.DirectorySeparatorChar, 1, DCount(SysPath, IO.Path.DirectorySeparatorChar) - 1)
 
+    End Sub
+
+    ''' <summary>
+    ''' The first display runs here, once the form has a window, so that a failure's Me.Close()
+    ''' closes the form and ends the program.
+    ''' </summary>
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+
         UpdateDisplay()
 
     End Sub

@@ -40,18 +40,18 @@ Public Class Form1Tests
         File.WriteAllText(Path.Combine(ScmDir, Name), State & vbLf)
     End Sub
 
+    ''' <summary>Shows a new form, which loads its display, and its buttons can be clicked as a user clicks them.</summary>
     Function NewForm() As Form1
         Dim f As New Form1()
         Forms.Add(f)
-        Return f
-    End Function
-
-    ''' <summary>Shows the form, so that its buttons can be clicked as a user clicks them.</summary>
-    Function ShownForm() As Form1
-        Dim f = NewForm()
         f.Show()
         Return f
     End Function
+
+    ''' <summary>Runs the program's start, Form1.Main, which returns once its form has closed.</summary>
+    Shared Sub RunProgram()
+        GetType(Form1).GetMethod("Main", BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Nothing, Nothing)
+    End Sub
 
     Shared Function Ctl(f As Form1, Name As String) As Control
         Return f.Controls(Name)
@@ -109,7 +109,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub StartStartsTheServiceAndThePollShowsItRunning()
-        Dim f = ShownForm()
+        Dim f = NewForm()
         Click(f, "cmdStart")
         AssertState(f, "QMSvc is starting", False, False)
         Tick(f)
@@ -119,7 +119,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub StopStopsTheServiceAndThePollShowsItStopped()
         Install("QMSvc", 4)
-        Dim f = ShownForm()
+        Dim f = NewForm()
         AssertState(f, "QMSvc is running", False, True)
         Click(f, "cmdStop")
         AssertState(f, "QMSvc is stopping", False, False)
@@ -143,7 +143,7 @@ Public Class Form1Tests
         File.WriteAllText(Path.Combine(Other, "bin", "qmsvc.exe"), "")
         WriteConfig(Other, "[QM]", "PORT=7000", "QMID=4")
         Install("QMSvc-4", 4)
-        Dim f = ShownForm()
+        Dim f = NewForm()
         Dim Dialog = DirectCast(Member(f, "FolderBrowserDialog1"), FolderBrowserDialog)
         AnswerDialogs()
 
@@ -163,7 +163,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub CloseClosesTheWindow()
-        Dim f = ShownForm()
+        Dim f = NewForm()
         Click(f, "cmdClose")
         Assert.True(f.IsDisposed)
     End Sub
@@ -212,20 +212,20 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub BadOrMissingConfigClosesTheForm()
+    Public Sub BadOrMissingConfigEndsTheProgram()
         WriteConfig(Qmsys, "[QM]", "PORT=abc")
-        Assert.True(NewForm().IsDisposed)
+        RunProgram()
         File.Delete(Path.Combine(Qmsys, "qmconfig"))
-        Assert.True(NewForm().IsDisposed)
+        RunProgram()
     End Sub
 
     <Fact>
-    Public Sub ServiceControlManagerErrorsCloseTheForm()
+    Public Sub ServiceControlManagerErrorsEndTheProgram()
         AnswerDialogs()
         WriteConfig(Qmsys, "[QM]", "QMID=5")
-        Assert.True(NewForm().IsDisposed)
+        RunProgram()
         Environment.SetEnvironmentVariable("SCM_DIR", Path.Combine(ScmDir, "none"))
-        Assert.True(NewForm().IsDisposed)
+        RunProgram()
         Assert.Equal("OpenService failed. Error = 1060", Dialogs(0))
         Assert.StartsWith("Cannot open Service Control Manager.", Dialogs(1))
     End Sub
@@ -243,7 +243,8 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub RefusedStartOrStopChangesNothing()
-        Dim f = ShownForm()
+        Dim f = NewForm()
+        AnswerDialogs()
         Install("QMSvc", 4)
         Click(f, "cmdStart")
         AssertState(f, "QMSvc is stopped", True, False)
