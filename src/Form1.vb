@@ -425,6 +425,8 @@ EndRead:
             ' disabled here to block a second request. The timer enables Stop once the service
             ' reports running.
             cmdStart.Enabled = False
+        Else
+            MsgBox("StartService failed. Error = " & Err.LastDllError)
         End If
 
     End Sub
@@ -440,6 +442,7 @@ EndRead:
             cmdStop.Enabled = False
         Else
             Err = GetLastError()
+            MsgBox("ControlService failed. Error = " & Err)
         End If
 
     End Sub
