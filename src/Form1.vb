@@ -433,16 +433,14 @@ EndRead:
 
     Private Sub cmdStop_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdStop.Click
 
-        Dim sts, Err As Integer, Status As SERVICE_STATUS
-        sts = ControlService(hSVC, SERVICE_CONTROL_STOP, Status)
-        If sts Then
+        Dim Status As SERVICE_STATUS
+        If ControlService(hSVC, SERVICE_CONTROL_STOP, Status) Then
             QueryStatus()
             ' While the service is still stopping, QueryStatus changes no buttons, so Stop is
             ' disabled here. The timer enables Start once the service reports stopped.
             cmdStop.Enabled = False
         Else
-            Err = GetLastError()
-            MsgBox("ControlService failed. Error = " & Err)
+            MsgBox("ControlService failed. Error = " & GetLastError())
         End If
 
     End Sub
