@@ -94,7 +94,7 @@ Public Class Form1Tests
         Assert.Equal(StopEnabled, Ctl(f, "cmdStop").Enabled)
     End Sub
 
-    ' ---- One test a job ----
+    ' ---- The program's jobs ----
 
     <Fact>
     Public Sub StartShowsFolderPortsTenantAndServiceState()
@@ -168,7 +168,7 @@ Public Class Form1Tests
         Assert.True(f.IsDisposed)
     End Sub
 
-    ' ---- The rules the jobs rest on ----
+    ' ---- Config reading, status texts and failures ----
 
     <Fact>
     Public Sub DCountAndField()
